@@ -488,7 +488,7 @@ LGetValue:
                             End If
                             ' Without find-links, each link object made here is a fresh one, so it
                             ' is marked to be closed by its parent.
-                            If mLinksWithFind = False Then lLinkOb.Attributes(ISAFObjectAttributeEnum.sSAFObj_CloseInParent) = True
+                            If mLinksWithFind = False Then lLinkOb.let_Attributes(ISAFObjectAttributeEnum.sSAFObj_CloseInParent, True)
 
                             lLinkOb = Nothing
                         End If
@@ -1185,7 +1185,7 @@ LErrHandler:
                 Case ISAFObjectAttributeEnum.ReferencingField
                     lVal = mReferencingField
                 Case ISAFObjectAttributeEnum.SoftWrite
-                    lVal = True
+                    lVal = mSoftWrite
 
                 Case Else
 
@@ -1208,6 +1208,45 @@ LErrHandler:
             End Select
         End Get
     End Property
+
+    ''' <summary>
+    ''' Sets the options that Attributes reads back, and the two that only the code reads:
+    ''' AllowAllWrites and ForceLinkRequery. Other attributes are set on the parent.
+    ''' </summary>
+    Private Sub let_Attributes(pIndex As Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum, pValue As Object) Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.let_Attributes
+
+        On Error GoTo LErrHandler
+
+        Select Case pIndex
+            Case ISAFObjectAttributeEnum.ReadOnly
+                mReadOnly = pValue
+            Case ISAFObjectAttributeEnum.RowCount
+                mRowCount = pValue
+            Case ISAFObjectAttributeEnum.UseIDSort
+                mUseID = pValue
+            Case ISAFObjectAttributeEnum.LinksWithFind
+                mLinksWithFind = pValue
+            Case ISAFObjectAttributeEnum.ReferencingField
+                mReferencingField = pValue
+            Case ISAFObjectAttributeEnum.SoftWrite
+                mSoftWrite = pValue
+            Case ISAFObjectAttributeEnum.AllowAllWrites
+                mAllowAllWrites = pValue
+            Case ISAFObjectAttributeEnum.ForceLinkRequery
+                mForceLinkRequery = pValue
+            Case Else
+                If Not mParent Is Nothing Then mParent.let_Attributes(pIndex, pValue)
+        End Select
+
+        Exit Sub
+LErrHandler:
+        Select Case ErrHandler(mSAFType & "(Cached) -> Attributes_Let(" & CStr(pIndex) & ")")
+            Case ErrorResumeEnum.sResume
+                Resume
+            Case ErrorResumeEnum.sResumeNext
+                Resume Next
+        End Select
+    End Sub
 
     Private ReadOnly Property Fields As Mellaria.SAF.SAFTypeLibNET.ISAFFields Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Fields
         Get
