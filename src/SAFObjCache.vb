@@ -1688,7 +1688,7 @@ LErrHandler:
 
     ''' <summary>
     ''' Only flags the current row as changed and ends adding. Writing back to the parent is done
-    ''' row by row by the private Update.
+    ''' row by row by the private Update, which Execute("UpdateBatch") runs on every row.
     ''' </summary>
     Private Function ISAFObject_Update() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Update
 
@@ -2164,6 +2164,7 @@ LErrHandler:
         Dim lValue As Object
         Dim lCount As Integer
         Dim lFound As Boolean
+        Dim lAllValid As Boolean
         Dim lNewRec() As CacheRec
 
         Static sInExecute As Boolean
@@ -2213,6 +2214,19 @@ LErrHandler:
                         mIndex = 0
                     End If
                 End If
+
+            ' Writes every row's pending state back to the parent through Update and returns to
+            ' the current row. The result is True when every row is valid afterwards.
+            Case "UpdateBatch"
+                lOrig = mIndex
+                lAllValid = True
+                If Not mIsEmpty Then
+                    For mIndex = 0 To UBound(mRec)
+                        If Not Update() Then lAllValid = False
+                    Next
+                End If
+                mIndex = lOrig
+                Return lAllValid
 
             ' Adds a copy of the current row. Identity and ordering fields (ID, CODE, DXCODE,
             ' SAFINDEX, SORT, SORTNO) are not copied, so the copy keeps the SortNo that AddNew
