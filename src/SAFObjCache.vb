@@ -303,6 +303,9 @@ L2:
 
             End If
 
+            ' A cap above the rows left in the parent, or skipped rows, leave unused slots at the end.
+            If mIndex >= 0 Then ReDim Preserve mRec(mIndex)
+
             If mIsEmpty = False Then
 
                 mIsBOF = False

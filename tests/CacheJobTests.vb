@@ -20,6 +20,10 @@ Public Class LoadTests
         Assert.Equal(2, lParent.Bookmark)
         Assert.Equal(2, lOb.Count)
         Assert.Equal("banana,cherry", Shop.Column(lOb, "ITEM"))
+        lParent.Bookmark = 2
+        lOb = lShop.Cache(lParent, ISAFObjectAttributeEnum.RowCount, 10)
+        Assert.Equal(3, lOb.Count)
+        Assert.Equal("banana,cherry,date", Shop.Column(lOb, "ITEM"))
     End Sub
 
     <Fact>
