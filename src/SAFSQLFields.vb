@@ -57,9 +57,7 @@ Namespace Global.Mellaria.SAF.SAFSQLServer
         ''' <summary>An attribute never set reads as Nothing, which tests as False.</summary>
         Public Property Attributes(pIndex As ISAFFieldAttributeEnum) As Object Implements ISAFField.Attributes
             Get
-                Dim lValue As Object = Nothing
-                mAttributes.TryGetValue(pIndex, lValue)
-                Return lValue
+                Return mAttributes.GetValueOrDefault(pIndex)
             End Get
             Set(pValue As Object)
                 mAttributes(pIndex) = pValue

@@ -36,7 +36,7 @@ Namespace Stubs
             Dim lResult As New SAFTableData("")
             lResult.AddField(lMatch.Groups(2).Value, Tables(lMatch.Groups(3).Value).Fields(lMatch.Groups(1).Value).FType)
             For Each lRow In Tables(lMatch.Groups(3).Value).Rows
-                If CInt(lRow("ID")) = CInt(lMatch.Groups(4).Value) Then lResult.AddRow(SAFTable.Value(lRow, lMatch.Groups(1).Value))
+                If CInt(lRow("ID")) = CInt(lMatch.Groups(4).Value) Then lResult.AddRow(lRow.GetValueOrDefault(lMatch.Groups(1).Value))
             Next
 
             InitObject = New SAFTable(Me, lResult)
@@ -137,9 +137,7 @@ Namespace Stubs
 
         Default Public Property Item(pName As String) As Object Implements ISAFParams.Item
             Get
-                Dim lValue As Object = Nothing
-                mValues.TryGetValue(pName, lValue)
-                Return lValue
+                Return mValues.GetValueOrDefault(pName)
             End Get
             Set(pValue As Object)
                 mValues(pName) = pValue

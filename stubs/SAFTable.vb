@@ -32,7 +32,7 @@ Namespace Stubs
 
         Public Function Init() As Boolean Implements ISAFObject.Init
             mRows = mData.Rows.FindAll(Function(pRow) LinkProperty.Name = "" OrElse
-                String.Equals(CStr(If(Value(pRow, LinkProperty.Name), "")), LinkProperty.Value, StringComparison.OrdinalIgnoreCase))
+                String.Equals(CStr(If(pRow.GetValueOrDefault(LinkProperty.Name), "")), LinkProperty.Value, StringComparison.OrdinalIgnoreCase))
             Order = mOrder
             Return True
         End Function
@@ -50,7 +50,7 @@ Namespace Stubs
                 If BOF OrElse EOF Then Return Nothing
                 If InStr(pIndex, ".") > 0 Then Return LinkObject(Left(pIndex, InStr(pIndex, ".") - 1)).Field(Mid(pIndex, InStr(pIndex, ".") + 1))
                 If mData.Fields.Exists(pIndex) AndAlso mData.Fields(pIndex).FType = SAFDataType.sADODB_Chapter Then Return LinkObject(pIndex)
-                Return Value(mRows(mIndex), pIndex)
+                Return mRows(mIndex).GetValueOrDefault(pIndex)
             End Get
             Set(pValue As Object)
                 If BOF OrElse EOF Then Exit Property
@@ -74,19 +74,13 @@ Namespace Stubs
             LinkObject.Init()
         End Function
 
-        Public Shared Function Value(pRow As Dictionary(Of String, Object), pName As String) As Object
-            Dim lValue As Object = Nothing
-            pRow.TryGetValue(pName, lValue)
-            Return lValue
-        End Function
-
         Public Property Bookmark As Object Implements ISAFObject.Bookmark
             Get
                 If BOF OrElse EOF Then Return Nothing
-                Return Value(mRows(mIndex), "ID")
+                Return mRows(mIndex).GetValueOrDefault("ID")
             End Get
             Set(pValue As Object)
-                mIndex = mRows.FindIndex(Function(pRow) Equals(Value(pRow, "ID"), CInt(pValue)))
+                mIndex = mRows.FindIndex(Function(pRow) Equals(pRow.GetValueOrDefault("ID"), CInt(pValue)))
                 If mIndex < 0 Then mIndex = mRows.Count
             End Set
         End Property
@@ -116,16 +110,14 @@ Namespace Stubs
             End Get
             Set(pValue As String)
                 mOrder = Trim(pValue)
-                If mOrder <> "" Then mRows = mRows.OrderBy(Function(pRow) Value(pRow, mOrder), Comparer(Of Object).Default).ToList()
+                If mOrder <> "" Then mRows = mRows.OrderBy(Function(pRow) pRow.GetValueOrDefault(mOrder), Comparer(Of Object).Default).ToList()
                 mIndex = 0
             End Set
         End Property
 
         Public ReadOnly Property Attributes(pIndex As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
             Get
-                Dim lValue As Object = Nothing
-                mAttributes.TryGetValue(pIndex, lValue)
-                Return lValue
+                Return mAttributes.GetValueOrDefault(pIndex)
             End Get
         End Property
 
@@ -194,7 +186,7 @@ Namespace Stubs
         ''' <summary>Finds the first row of the form "FIELD=value"; no match leaves EOF.</summary>
         Public Function Find(pFind As String, Optional pDirection As SAFFindDirectionEnum = SAFFindDirectionEnum.sSAFFindFirst) As Boolean Implements ISAFObject.Find
             Dim lParts() As String = Split(pFind, "=", 2)
-            mIndex = mRows.FindIndex(Function(pRow) String.Equals(CStr(If(Value(pRow, Trim(lParts(0))), "")), Trim(lParts(1)).Trim("'"c), StringComparison.OrdinalIgnoreCase))
+            mIndex = mRows.FindIndex(Function(pRow) String.Equals(CStr(If(pRow.GetValueOrDefault(Trim(lParts(0))), "")), Trim(lParts(1)).Trim("'"c), StringComparison.OrdinalIgnoreCase))
             If mIndex < 0 Then mIndex = mRows.Count
             Return Not EOF
         End Function
@@ -229,7 +221,7 @@ Namespace Stubs
         Private Function MoveRow(pOb As ISAFObject, pDirection As ISAFObjectAttributeEnum) As Boolean
             Dim lID As Integer = pOb.Field("ID")
             Dim lRow = mData.Rows.Find(Function(pRow) CInt(pRow("ID")) = lID)
-            Dim lRows = mData.Rows.OrderBy(Function(pRow) Value(pRow, "SORTNO"), Comparer(Of Object).Default).ToList()
+            Dim lRows = mData.Rows.OrderBy(Function(pRow) pRow.GetValueOrDefault("SORTNO"), Comparer(Of Object).Default).ToList()
             lRows.Remove(lRow)
             lRows.Insert(If(pDirection = ISAFObjectAttributeEnum.sObjMoveToFirst, 0, lRows.Count), lRow)
             For i As Integer = 0 To lRows.Count - 1
