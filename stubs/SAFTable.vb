@@ -47,15 +47,17 @@ Namespace Stubs
         ''' </summary>
         Default Public Property Field(pIndex As String) As Object Implements ISAFObject.Field
             Get
+                Dim lPath() As String = Split(pIndex, ".", 2)
                 If BOF OrElse EOF Then Return Nothing
-                If InStr(pIndex, ".") > 0 Then Return LinkObject(Left(pIndex, InStr(pIndex, ".") - 1)).Field(Mid(pIndex, InStr(pIndex, ".") + 1))
+                If lPath.Length = 2 Then Return LinkObject(lPath(0)).Field(lPath(1))
                 If mData.Fields.Exists(pIndex) AndAlso mData.Fields(pIndex).FType = SAFDataType.sADODB_Chapter Then Return LinkObject(pIndex)
                 Return mRows(mIndex).GetValueOrDefault(pIndex)
             End Get
             Set(pValue As Object)
+                Dim lPath() As String = Split(pIndex, ".", 2)
                 If BOF OrElse EOF Then Exit Property
-                If InStr(pIndex, ".") > 0 Then
-                    LinkObject(Left(pIndex, InStr(pIndex, ".") - 1)).Field(Mid(pIndex, InStr(pIndex, ".") + 1)) = pValue
+                If lPath.Length = 2 Then
+                    LinkObject(lPath(0)).Field(lPath(1)) = pValue
                 Else
                     mRows(mIndex)(pIndex) = pValue
                 End If
@@ -197,17 +199,17 @@ Namespace Stubs
         ''' the current row. MoveRow: OB's current row put first or last in SORTNO order.
         ''' </summary>
         Public Function Execute(pName As String, Optional ByRef pParams As ISAFParams = Nothing, Optional pID As Integer = 0) As Object Implements ISAFObject.Execute
-            Dim lPath As String
+            Dim lPath() As String
             Select Case pName
                 Case "LinkedFieldType"
-                    lPath = pParams("Field")
-                    If InStr(lPath, ".") = 0 Then Return mData.Fields(lPath).FType
-                    pParams("Field") = Mid(lPath, InStr(lPath, ".") + 1)
-                    Return mServer.NewObject(mData.Fields(Left(lPath, InStr(lPath, ".") - 1)).LinkObject).Execute(pName, pParams)
+                    lPath = Split(pParams("Field"), ".", 2)
+                    If lPath.Length = 1 Then Return mData.Fields(lPath(0)).FType
+                    pParams("Field") = lPath(1)
+                    Return mServer.NewObject(mData.Fields(lPath(0)).LinkObject).Execute(pName, pParams)
                 Case "GetLinkValue"
-                    lPath = pParams("Index")
-                    With LinkObject(Left(lPath, InStr(lPath, ".") - 1), pParams("ID"))
-                        Return If(.EOF, DBNull.Value, .Field(Mid(lPath, InStr(lPath, ".") + 1)))
+                    lPath = Split(pParams("Index"), ".", 2)
+                    With LinkObject(lPath(0), pParams("ID"))
+                        Return If(.EOF, DBNull.Value, .Field(lPath(1)))
                     End With
                 Case "WriteField"
                     Field(pParams("Field")) = pParams("Value")
