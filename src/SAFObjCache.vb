@@ -303,8 +303,9 @@ L2:
 
             End If
 
-            ' A cap above the rows left in the parent, or skipped rows, leave unused slots at the end.
-            If mIndex >= 0 Then ReDim Preserve mRec(mIndex)
+            ' A cap above the rows left in the parent, or skipped rows, leave unused slots at the end;
+            ' a load of no row keeps only the placeholder slot 0.
+            ReDim Preserve mRec(Math.Max(mIndex, 0))
 
             If mIsEmpty = False Then
 

@@ -24,6 +24,15 @@ Public Class LoadTests
         lOb = lShop.Cache(lParent, ISAFObjectAttributeEnum.RowCount, 10)
         Assert.Equal(3, lOb.Count)
         Assert.Equal("banana,cherry,date", Shop.Column(lOb, "ITEM"))
+        lParent.LastRec()
+        lParent.NextRec()
+        lOb = lShop.Cache(lParent, ISAFObjectAttributeEnum.RowCount, 10)
+        Assert.Equal(0, lOb.Count)
+        lOb.AddNew()
+        lOb("ITEM") = "fig"
+        lOb.Update()
+        Assert.Equal(1, lOb.Count)
+        Assert.Equal("fig", Shop.Column(lOb, "ITEM"))
     End Sub
 
     <Fact>
