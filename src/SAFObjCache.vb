@@ -235,8 +235,14 @@ RetryBKM1:
                         If Err.Number = -2147220788 Then
                             On Error GoTo LErrHandler
                             mParent.NextRec()
-                            ' Skipping a failing row at the end of the parent ends the load.
-                            If mParent.EOF Then GoTo L1 Else GoTo RetryBKM1
+                            ' Skipping a failing row at the end of the parent ends the load and
+                            ' gives its slot back.
+                            If mParent.EOF Then
+                                mIndex = mIndex - 1
+                                mIsEmpty = mIndex < 0
+                                GoTo L1
+                            End If
+                            GoTo RetryBKM1
                         End If
                         On Error GoTo LErrHandler
                     Else
@@ -277,7 +283,12 @@ RetryBKM2:
                         If Err.Number = -2147220788 Then
                             On Error GoTo LErrHandler
                             mParent.NextRec()
-                            If mParent.EOF Then GoTo L2 Else GoTo RetryBKM2
+                            If mParent.EOF Then
+                                mIndex = mIndex - 1
+                                mIsEmpty = mIndex < 0
+                                GoTo L2
+                            End If
+                            GoTo RetryBKM2
                         End If
                         On Error GoTo LErrHandler
                     Else
@@ -1625,10 +1636,10 @@ LErrHandler:
             Else
                 ' AndAlso binds tighter than OrElse. This branch runs when this object is ordered
                 ' by SortNo, or when it has no order and the parent is ordered by SortNo. Only
-                ' then is the last row taken as the maximum. The scan below leaves the position at
-                ' EOF before the new row is made current.
+                ' then is the last row, or the first one under DESC, taken as the maximum. The scan
+                ' below leaves the position at EOF before the new row is made current.
                 If Left(mOrder, 6) = "SortNo" OrElse Len(mOrder) = 0 AndAlso Left(mParent.Order, 6) = "SortNo" Then
-                    ISAFObject_LastRec()
+                    If InStr(1, Split(If(Len(mOrder) > 0, mOrder, mParent.Order), ",")(0), " DESC", CompareMethod.Text) > 0 Then ISAFObject_FirstRec() Else ISAFObject_LastRec()
                     lSortNo = CInt(Me("SortNo")) + 1
                 Else
                     ISAFObject_FirstRec()

@@ -105,14 +105,16 @@ Namespace Stubs
             End Get
         End Property
 
-        ''' <summary>Sorts the rows by one field, ascending.</summary>
+        ''' <summary>Sorts the rows by one field, ascending, or descending when " DESC" follows it.</summary>
         Public Property Order As String Implements ISAFObject.Order
             Get
                 Return mOrder
             End Get
             Set(pValue As String)
                 mOrder = Trim(pValue)
-                If mOrder <> "" Then mRows = mRows.OrderBy(Function(pRow) pRow.GetValueOrDefault(mOrder), Comparer(Of Object).Default).ToList()
+                Dim lKey() As String = Split(mOrder, " ")
+                If mOrder <> "" Then mRows = mRows.OrderBy(Function(pRow) pRow.GetValueOrDefault(lKey(0)), Comparer(Of Object).Default).ToList()
+                If UCase(mOrder).EndsWith(" DESC") Then mRows.Reverse()
                 mIndex = 0
             End Set
         End Property

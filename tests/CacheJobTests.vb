@@ -288,6 +288,14 @@ Public Class RowTests
         Assert.Equal("new", CStr(lOb("ITEM")))
         Assert.True(CBool(lOb.Attributes(ISAFObjectAttributeEnum.IsAdded)))
         Assert.Equal(5, lOb.Count)
+
+        ' A parent ordered by SortNo descending holds the maximum in its first row.
+        lParent = lShop.Table("ORDERS")
+        lParent.let_Attributes(ISAFObjectAttributeEnum.CanMoveRows, True)
+        lParent.Order = "SortNo DESC"
+        lOb = lShop.Cache(lParent)
+        lOb.AddNew()
+        Assert.Equal(8, CInt(lOb("SORTNO")))
     End Sub
 
     <Fact>
