@@ -846,8 +846,6 @@ LErrHandler:
             Dim lIndex As Integer
             Dim i As Integer
             Dim lParam As Mellaria.SAF.SAFParamsTypeLib.ISAFParams
-            Dim lErrDescription As String = ""
-            Dim lErrSource As String = ""
 
             On Error GoTo LErrHandler
 
@@ -1065,7 +1063,6 @@ LErrHandler:
             Dim lVal As Object = Nothing
 
             Static sDeepCount As Integer
-            Static sAttribProcessing As Integer
 
             On Error GoTo LErrHandler
 
