@@ -953,7 +953,6 @@ LErrHandler:
 
             Dim i As Integer
             Dim ceval As CacheEvaluator
-            Dim me0 As SAFObjCache
 
             If Len(mFilter) = 0 Then ' remove filter
                 For i = 0 To UBound(mRec)
@@ -962,8 +961,6 @@ LErrHandler:
 
                 mIsFiltered = False
             Else
-                me0 = Me
-
                 ceval = New CacheEvaluator
                 ceval.handleCast = True
 
@@ -971,7 +968,7 @@ LErrHandler:
                     ' mIndex is the loop variable because the evaluator reads fields through Me,
                     ' which uses the row at mIndex.
                     For mIndex = 0 To UBound(mRec)
-                        If ceval.DoEvaluate(me0) Then mRec(mIndex).IsFilteredOut = False Else _
+                        If ceval.DoEvaluate(Me) Then mRec(mIndex).IsFilteredOut = False Else _
                         mRec(mIndex).IsFilteredOut = True
                     Next
                 Else
@@ -1500,7 +1497,6 @@ LErrHandler:
         End Get
         Set(Value As Object)
             Dim lIdx As Integer
-            Dim lIdx2 As Integer
 
             If IsReference(Value) AndAlso AscW(pIndex) <> 64 AndAlso TypeOf Value IsNot String AndAlso TypeOf Value IsNot Array Then
 
@@ -1529,12 +1525,12 @@ LErrHandler:
                     Value = 0
                 End If
 
-                lIdx2 = FieldIndex(pIndex)
+                lIdx = FieldIndex(pIndex)
 
                 With mRec(mIndex)
-                    If lIdx2 > UBound(.Fields) Then
-                        ReDim Preserve .Fields(lIdx2)
-                        ReDim Preserve .Updated(lIdx2)
+                    If lIdx > UBound(.Fields) Then
+                        ReDim Preserve .Fields(lIdx)
+                        ReDim Preserve .Updated(lIdx)
                     End If
 
                     ' '@' entries are cached lookups, not edits, so they do not mark the row as
@@ -1547,23 +1543,23 @@ LErrHandler:
                     ' type decides the result: "" for a cached String, 0 for anything else,
                     ' Nothing for '@' and dotted names. A first write is stored as given,
                     ' including DBNull.
-                    If Not IsNothing(.Fields(lIdx2)) Then
+                    If Not IsNothing(.Fields(lIdx)) Then
                         If TypeName(Value) = "Byte()" Then
                         ElseIf IsNothing(Value) OrElse IsDBNull(Value) Then
                             If AscW(pIndex) = 64 OrElse InStr(1, pIndex, ".") > 0 Then
                                 Value = Nothing
-                            ElseIf TypeName(.Fields(lIdx2)) = "String" Then
+                            ElseIf TypeName(.Fields(lIdx)) = "String" Then
                                 Value = ""
                             Else
                                 Value = 0
                             End If
-                        ElseIf CStr(Value) = "" AndAlso TypeName(.Fields(lIdx2)) <> "String" Then
+                        ElseIf CStr(Value) = "" AndAlso TypeName(.Fields(lIdx)) <> "String" Then
                             Value = 0
                         End If
                     End If
 
-                    .Fields(lIdx2) = Value
-                    .Updated(lIdx2) = True
+                    .Fields(lIdx) = Value
+                    .Updated(lIdx) = True
                 End With
 
             End If
@@ -2003,7 +1999,6 @@ LErrHandler:
         On Error GoTo LErrHandler
 
         Dim lEval As CacheEvaluator
-        Dim me0 As SAFObjCache = Me
 
         If Len(pFind) = 0 Then
             ISAFObject_FirstRec()
@@ -2034,14 +2029,14 @@ LErrHandler:
 
                 If pDirection = SAFFindDirectionEnum.sSAFFindFirst OrElse pDirection = SAFFindDirectionEnum.sSAFFindNext Then
                     Do While Not EOF
-                        If lEval.DoEvaluate(me0) Then
+                        If lEval.DoEvaluate(Me) Then
                             Exit Do
                         End If
                         ISAFObject_NextRec()
                     Loop
                 Else
                     Do While Not BOF
-                        If lEval.DoEvaluate(me0) Then
+                        If lEval.DoEvaluate(Me) Then
                             Exit Do
                         End If
                         ISAFObject_PrevRec()
