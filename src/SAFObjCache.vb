@@ -193,7 +193,7 @@ LErrHandler:
 
             Dim i As Integer
             Dim lBookmark As Object
-            Dim ft As ISAFField
+            Dim lField As ISAFField
             Dim lCount As Integer
             Dim lValue As Object
 
@@ -251,8 +251,8 @@ RetryBKM1:
                     ' Read-only caches copy every non-chapter field now, since the parent is
                     ' dropped at the end and later reads only see the cache.
                     If mReadOnly Then
-                        For Each ft In mFields
-                            If ft.FType <> SAFDataType.sADODB_Chapter Then lValue = Me(ft.Name)
+                        For Each lField In mFields
+                            If lField.FType <> SAFDataType.sADODB_Chapter Then lValue = Me(lField.Name)
                         Next
                     End If
 
@@ -295,8 +295,8 @@ RetryBKM2:
                         mRec(mIndex).Bookmark = mParent.Bookmark
                     End If
                     If mReadOnly Then
-                        For Each ft In mFields
-                            If ft.FType <> SAFDataType.sADODB_Chapter Then lValue = Me(ft.Name)
+                        For Each lField In mFields
+                            If lField.FType <> SAFDataType.sADODB_Chapter Then lValue = Me(lField.Name)
                         Next
                     End If
                     mParent.NextRec()
@@ -952,7 +952,7 @@ LErrHandler:
             mFilter = Trim(Value)
 
             Dim i As Integer
-            Dim ceval As CacheEvaluator
+            Dim lEval As CacheEvaluator
 
             If Len(mFilter) = 0 Then ' remove filter
                 For i = 0 To UBound(mRec)
@@ -961,23 +961,23 @@ LErrHandler:
 
                 mIsFiltered = False
             Else
-                ceval = New CacheEvaluator
-                ceval.handleCast = True
+                lEval = New CacheEvaluator
+                lEval.handleCast = True
 
-                If ceval.ParseExpression(mFilter, True, True) = 0 Then
+                If lEval.ParseExpression(mFilter, True, True) = 0 Then
                     ' mIndex is the loop variable because the evaluator reads fields through Me,
                     ' which uses the row at mIndex.
                     For mIndex = 0 To UBound(mRec)
-                        If ceval.DoEvaluate(Me) Then mRec(mIndex).IsFilteredOut = False Else _
+                        If lEval.DoEvaluate(Me) Then mRec(mIndex).IsFilteredOut = False Else _
                         mRec(mIndex).IsFilteredOut = True
                     Next
                 Else
                     On Error GoTo 0
 
-                    Err.Raise(-2147220886, Description:="Error evaluating '" & Value & "': " & ceval.ErrMsg)
+                    Err.Raise(-2147220886, Description:="Error evaluating '" & Value & "': " & lEval.ErrMsg)
                 End If
 
-                ceval = Nothing
+                lEval = Nothing
                 mIsFiltered = True
             End If
 
@@ -1268,16 +1268,16 @@ LErrHandler:
 
                     mFields = New Mellaria.SAF.SAFSQLServer.SAFSQLFields
 
-                    Dim ft As Mellaria.SAF.SAFTypeLibNET.ISAFField
+                    Dim lField As Mellaria.SAF.SAFTypeLibNET.ISAFField
 
-                    ft = mFields.newField
-                    With ft
+                    lField = mFields.newField
+                    With lField
                         .Name = "ID"
                         .FType = SAFDataType.sADODB_Integer
                         .Attributes(ISAFFieldAttributeEnum.PrimaryKey) = True
                     End With
 
-                    mFields.Add(ft)
+                    mFields.Add(lField)
 
                 End If
             End If
