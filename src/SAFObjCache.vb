@@ -402,7 +402,7 @@ LErrHandler:
                                 lLinkOb = mCachedLinks.Item(lRefField.LinkObject)
                             Else
                                 On Error GoTo LErrHandler
-                                lLinkOb = mSAFConnect.Parent.NewObject((lRefField.LinkObject))
+                                lLinkOb = mSAFConnect.Parent.NewObject(lRefField.LinkObject)
                                 lLinkOb.let_Attributes(ISAFObjectAttributeEnum.DistinctColumns, True)
                                 lLinkOb.let_Attributes(ISAFObjectAttributeEnum.sSAFObj_ForceSort, "ID")
                                 lLinkOb.Init()
@@ -776,7 +776,7 @@ LErrHandler:
 
             On Error GoTo LErrHandler
 
-            If Not (IsNumeric(pValue)) Then Exit Property
+            If Not IsNumeric(pValue) Then Exit Property
             If mIsBOF AndAlso mIsEOF Then Exit Property
 
             Dim lIndex As Integer
@@ -1720,7 +1720,6 @@ LErrHandler:
         ' RemoveAddedDeletedRows. Cancelling an edit leaves cached values as they are.
         If mIsAdding Then
             mRec(mIndex).IsDeleted = True
-        Else
         End If
 
         mIsAdding = False
